@@ -1,4 +1,4 @@
-Module _120KV_USB
+Public Module _120KV_USB
     ''' <summary>
     ''' Every function shares this one handle and vFTStatus. Only one board can be open at a time,
     ''' and calls must not overlap, or one caller's reply could be read by another.
