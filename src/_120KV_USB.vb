@@ -230,12 +230,14 @@ Public Module _120KV_USB
     Public Function l20KV_Connect(ByVal vSerialNumber As String) As Boolean
         '-----------------------------------------------------------------------------------------------------
         Dim vStatus As Boolean = True
+        Dim vOpened As Boolean = False
         Try
             ' All later calls use the handle opened here until l20KV_Disconnect closes it.
             vFTStatus = vFTDI.OpenBySerialNumber(vSerialNumber)
             If vFTStatus <> FTD2XX_NET.FTDI.FT_STATUS.FT_OK Then
                 Throw New Exception("Connect - open device " & vSerialNumber & " error")
             End If
+            vOpened = True
             vFTStatus = vFTDI.SetBaudRate(115200)
             If vFTStatus <> FTD2XX_NET.FTDI.FT_STATUS.FT_OK Then
                 Throw New Exception("Connect - setting baudrate error")
@@ -256,6 +258,8 @@ Public Module _120KV_USB
             End If
         Catch ex As Exception
             vl20KV_Error = ex.Message
+            'A board that opened but could not be set up is closed again, so it is not left held
+            If vOpened Then vFTDI.Close()
             vStatus = False
         End Try
         Return vStatus
@@ -523,9 +527,10 @@ Public Module _120KV_USB
                 End If
             End If
         Loop
-        ' On timeout the array is returned as far as it got, often only the 4-byte header. Callers
-        ' detect this either by checking Length or by the IndexOutOfRangeException thrown when
-        ' they index past the header.
+        ' On timeout the array is cut to the bytes that arrived, often only the 4-byte header, so a
+        ' reply whose data stopped short is shorter than its count says. Callers detect this either
+        ' by checking Length or by the IndexOutOfRangeException thrown when they index past it.
+        ReDim Preserve vReceive(vBytesRecieved - 1)
         Return vReceive
     End Function
     '-----------------------------------------------------------------------------------------------------
@@ -679,7 +684,9 @@ Public Module _120KV_USB
                 End If
                 'Read response and Verify answer recieved
                 vReceive = l20KV_ReceiveData()
-                If ((vReceive(2) = 0) And (vReceive(3) = 0)) Then
+                ' Count bytes of zero mean the tube returned no data, and a frame shorter than the
+                ' header plus vCount bytes means its data stopped short.
+                If ((vReceive(2) = 0) And (vReceive(3) = 0)) Or (vReceive.Length < vCount + 4) Then
                     Throw New Exception("I2CReadData - tube communication ReceiveData error I2C-r")
                 End If
             End If

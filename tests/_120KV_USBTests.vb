@@ -48,6 +48,10 @@ Public Class ConnectedBoardTests
         Assert.Equal(CUShort(&H5678), l20KV_I2CReadInt16(&H70))
         Assert.Equal(CUInt(&H345678), l20KV_I2CReadInt24(&H70))
         Assert.Equal(CUInt(&H12345678), l20KV_I2CReadInt32(&H70))
+        'The line drops after the pointer reply and one byte of the read reply
+        FTD2XX_NET.FTDI.Devices(0).BytesBeforeDrop = 5 + 5
+        Assert.Null(l20KV_I2CReadData(&H70, 2))
+        Assert.Equal("I2CReadData - tube communication ReceiveData error I2C-r", vl20KV_Error)
     End Sub
 
     <Fact>
@@ -56,6 +60,10 @@ Public Class ConnectedBoardTests
         Assert.Equal(5, CInt(l20KV_ReadEnable()))
         Assert.False(I20KV_SetEnable(300))
         Assert.Equal(5, CInt(l20KV_ReadEnable()))
+        'The line drops before the value byte
+        FTD2XX_NET.FTDI.Devices(0).BytesBeforeDrop = 5
+        Assert.Null(l20KV_ReadEnable())
+        Assert.Equal("TestDevicePresent - communication error", vl20KV_Error)
     End Sub
 
     <Fact>

@@ -30,6 +30,11 @@ Namespace FTD2XX_NET
             Public ReadOnly DisplayRegisters(256 - 1) As Byte
             Public ReadOnly TubeRegisters(256 - 1) As Byte
             Public TubePointer As Integer
+            ''' <summary>
+            ''' Reply bytes the line still carries before it drops, as when a cable is pulled
+            ''' mid-frame; -1 while it holds. Tests may set it, and it holds again once reopened.
+            ''' </summary>
+            Public BytesBeforeDrop As Integer = -1
             Public Sub New(ByVal vDescription As String, ByVal vSerialNumber As String)
                 Description = vDescription
                 SerialNumber = vSerialNumber
@@ -67,6 +72,7 @@ Namespace FTD2XX_NET
         Public Function OpenBySerialNumber(ByVal vSerialNumber As String) As FT_STATUS
             vOpen = Devices.Find(Function(vDevice) vDevice.SerialNumber = vSerialNumber)
             vReplies.Clear()
+            If vOpen IsNot Nothing Then vOpen.BytesBeforeDrop = -1
             Return If(vOpen Is Nothing, FT_STATUS.FT_DEVICE_NOT_FOUND, FT_STATUS.FT_OK)
         End Function
         Public Function Close() As FT_STATUS
@@ -151,10 +157,11 @@ Namespace FTD2XX_NET
                     Return FT_STATUS.FT_OK
             End Select
             'Reply header: 0x1B, the command, big-endian count
-            For Each vByte As Byte In New Byte() {cCMDSTART, vData(1), vReply.Count >> 8, vReply.Count And &HFF}
-                vReplies.Enqueue(vByte)
-            Next
+            vReply.InsertRange(0, New Byte() {cCMDSTART, vData(1), vReply.Count >> 8, vReply.Count And &HFF})
             For Each vByte As Byte In vReply
+                'Once the line drops, no more bytes arrive
+                If vOpen.BytesBeforeDrop = 0 Then Exit For
+                If vOpen.BytesBeforeDrop > 0 Then vOpen.BytesBeforeDrop -= 1
                 vReplies.Enqueue(vByte)
             Next
             Return FT_STATUS.FT_OK
