@@ -468,7 +468,7 @@ Public Module _120KV_USB
         Dim vTempByte(0) As Byte
         Dim vReceive() As Byte
         Dim vWatch As New Stopwatch
-        Dim vWatchExpired As Boolean = False
+        Dim vBufferFull As Boolean = False
         Dim vReceiveLength As UInt32
         Dim vAvailableBytes As Integer
         Dim vblocklength As Integer
@@ -477,7 +477,7 @@ Public Module _120KV_USB
         ReDim vReceive(4 - 1)
         vWatch.Start()
         'Read with timeout
-        Do Until vWatchExpired Or vWatch.ElapsedMilliseconds >= cCommTimeOut
+        Do Until vBufferFull Or vWatch.ElapsedMilliseconds >= cCommTimeOut
             'Read in 1 bytes
             vFTStatus = vFTDI.GetRxBytesAvailable(vAvailableBytes)
             If vFTStatus = FTD2XX_NET.FTDI.FT_STATUS.FT_OK Then
@@ -493,7 +493,7 @@ Public Module _120KV_USB
                                     ' Until a 0x1B arrives, each incoming byte overwrites
                                     ' vReceive(0) and is dropped, so stray bytes left from an
                                     ' earlier exchange are skipped rather than taken as a header.
-                                    If vTempByte(0) = &H1B Then
+                                    If vTempByte(0) = cCMDSTART Then
                                         vPos = 1
                                     End If
                                 Case 1
@@ -519,7 +519,7 @@ Public Module _120KV_USB
                                     vBytesRecieved += 1
                                     'Verify buffer is full
                                     If vBytesRecieved > vblocklength + 3 Then
-                                        vWatchExpired = True
+                                        vBufferFull = True
                                     End If
                             End Select
                         End If
