@@ -891,15 +891,12 @@ Public Module _120KV_USB
     'End Control functions
     'Admin Functions
     Public Function l20KV_AdminMode(ByVal vBool As Boolean)
-        ' 0x5A written here equals cAdminYes, and 0 equals cAdminNo.
         Const cADMINREGCONTROL As Integer = &HFA
-        Const cTrue As Boolean = True
-        Const cFalse As Boolean = False
         Select Case vBool
-            Case cFalse
-                Return l20KV_I2CSendByte(cADMINREGCONTROL, &H0)
-            Case cTrue
-                Return l20KV_I2CSendByte(cADMINREGCONTROL, &H5AI)
+            Case False
+                Return l20KV_I2CSendByte(cADMINREGCONTROL, cAdminNo)
+            Case True
+                Return l20KV_I2CSendByte(cADMINREGCONTROL, cAdminYes)
         End Select
         Return 1
     End Function
