@@ -838,9 +838,9 @@ Public Module _120KV_USB
             ' 0x03.
             vData = l20KV_I2CReadByte(cRegHVEnable)
             If vEnabled Then
-                vData = vData Or &H2I
+                vData = vData Or &H2
             Else
-                vData = vData And Not &H2I
+                vData = vData And Not &H2
             End If
             Return l20KV_I2CSendByte(cRegHVEnable, vData)
         Catch ex As Exception
@@ -864,26 +864,24 @@ Public Module _120KV_USB
     End Function
     Public Function l20KV_XRaysEnabled(ByVal vBool As Boolean)
         '-----------------------------------------------------------------------------------------------------
-        Dim vData As Byte
         Dim vByte As Byte
         ' A failed read throws here with no Try in this function, so the exception reaches the
         ' caller.
-        vData = l20KV_I2CReadByte(cRegHVEnable)
-        vByte = vData
+        vByte = l20KV_I2CReadByte(cRegHVEnable)
         ' Only the watchdog bit (0x02) is kept, and bit 0 is then set from vBool. Bits above 1 are
         ' always written as zero. For example, 0x03 with vBool False becomes 0x02.
-        vByte = (vByte And &H2I) >> 1
+        vByte = (vByte And &H2) >> 1
         If vBool Then
             If vByte Then
-                vByte = &H3I
+                vByte = &H3
             Else
-                vByte = &H1I
+                vByte = &H1
             End If
         Else
             If vByte Then
-                vByte = &H2I
+                vByte = &H2
             Else
-                vByte = &H0I
+                vByte = &H0
             End If
         End If
         Return l20KV_I2CSendByte(cRegHVEnable, vByte)
