@@ -354,7 +354,7 @@ Public Module _120KV_USB
             ' upper bytes, because only two count bytes are sent.
             Dim vCount() As Byte = BitConverter.GetBytes(vByte.Length + 2)
             'Fill SendBytes array
-            ReDim vSend(5 + vByte.Length + 1 - 1)
+            ReDim vSend(6 + vByte.Length - 1)
             vSend(0) = cCMDSTART
             vSend(1) = cCMDI2C_W
             vSend(2) = vCount(1)
@@ -587,7 +587,6 @@ Public Module _120KV_USB
         Dim vSend() As Byte
         Dim vStatus As Boolean
         Dim vReceive() As Byte
-        Dim vReturnStatus As Boolean = True
         Try
             ReDim vSend(6 - 1)
             'Send the "Test Present"
@@ -633,7 +632,7 @@ Public Module _120KV_USB
             vl20KV_Error = ex.Message
             Return False
         End Try
-        Return vReturnStatus
+        Return True
     End Function
     '-----------------------------------------------------------------------------------------------------
     Public Function l20KV_I2CReadData(ByVal vStartAddress As Byte, ByVal vCount As Integer) As Byte()
@@ -641,7 +640,6 @@ Public Module _120KV_USB
         Dim vSend() As Byte
         Dim vReceive() As Byte
         Dim vStatus As Boolean
-        Dim vReturnStatus As Boolean = True
         ' BitConverter follows machine byte order. On little-endian Windows, element 0 is the low
         ' byte and element 1 the high byte, so the frame below gets the high byte first.
         Dim vByteCount() As Byte = BitConverter.GetBytes(vCount)
